@@ -147,11 +147,11 @@ Imports System.Xml
         TransactionErrorMessage = ""
 
         'Remove bad characters
-        AddressFormatter.RemoveInvalidCharacters(Me._CustomerReferenceNumber)
-        AddressFormatter.RemoveInvalidCharacters(Me._SenderEmailFriendlyName)
-        AddressFormatter.RemoveInvalidCharacters(Me._SenderEmailAddress)
-        AddressFormatter.RemoveInvalidCharacters(Me._RecipientEmailFriendlyName)
-        AddressFormatter.RemoveInvalidCharacters(Me._RecipientEmailAddress)
+        AddressFormatter.Sanitize(Me._CustomerReferenceNumber)
+        AddressFormatter.Sanitize(Me._SenderEmailFriendlyName)
+        AddressFormatter.Sanitize(Me._SenderEmailAddress)
+        AddressFormatter.Sanitize(Me._RecipientEmailFriendlyName)
+        AddressFormatter.Sanitize(Me._RecipientEmailAddress)
 
         'Scrub addresses
         Me.ConsigneeAddressInformation.NormalizeFields()
@@ -304,17 +304,17 @@ Imports System.Xml
             Return _AlternateShipFromZipCodeFive
         End Get
         Set(ByVal Value As String)
-            ' The 10-digit form is tested before the 9-digit form. All three recognized forms
-            ' go through Format5DigitZipCode. Any other input is stored trimmed, without a
+            ' The 10-character form is tested before the 9-digit form. All three recognized
+            ' forms keep their first five digits. Any other input is stored trimmed, without a
             ' check.
             If Not IsNothing(Value) Then
                 'Check if 5 digit or 9 digit
-                If AddressFormatter.Is5DigitZipCode(Value) Then
-                    _AlternateShipFromZipCodeFive = AddressFormatter.Format5DigitZipCode(Value)
-                ElseIf AddressFormatter.Is10DigitZipCode(Value) Then
-                    _AlternateShipFromZipCodeFive = AddressFormatter.Format5DigitZipCode(Value)
-                ElseIf AddressFormatter.Is9DigitZipCode(Value) Then
-                    _AlternateShipFromZipCodeFive = AddressFormatter.Format5DigitZipCode(Value)
+                If AddressFormatter.TestZip5(Value) Then
+                    _AlternateShipFromZipCodeFive = AddressFormatter.GetCharZip5(Value)
+                ElseIf AddressFormatter.TestZip9(Value) Then
+                    _AlternateShipFromZipCodeFive = AddressFormatter.GetCharZip5(Value)
+                ElseIf AddressFormatter.TestZip5and4(Value) Then
+                    _AlternateShipFromZipCodeFive = AddressFormatter.GetCharZip5(Value)
                 Else
                     _AlternateShipFromZipCodeFive = Value.Trim
                 End If
@@ -445,7 +445,7 @@ Friend Class UserLicense
     ''' </summary>
     Friend Function ValidateUserId(ByRef ErrorMessage As String) As Boolean
         'Remove bad characters
-        AddressFormatter.RemoveInvalidCharacters(Me._USPSUserID)
+        AddressFormatter.Sanitize(Me._USPSUserID)
 
         If Me._USPSUserID = "" Then
             ErrorMessage = "INVALID USPS USER ID IN LICENSE OBJECT"
