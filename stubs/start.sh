@@ -15,6 +15,8 @@ if [ ! -f cert/stub.pfx ]; then
   openssl pkcs12 -export -passout pass: -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1 \
     -inkey cert/stub.key -in cert/stub.pem -out cert/stub.pfx
 fi
+# A certificate of an earlier checkout has the same subject hash and would hide this one.
+rm -f ~/.config/.mono/new-certs/Trust/"$(openssl x509 -in cert/stub.pem -noout -subject_hash)".0
 cert-sync --quiet --user cert/stub.pem
 
 [ -f stub.pid ] && kill "$(cat stub.pid)" 2>/dev/null || true
