@@ -19,9 +19,8 @@ fi
 rm -f ~/.config/.mono/new-certs/Trust/"$(openssl x509 -in cert/stub.pem -noout -subject_hash)".0
 cert-sync --quiet --user cert/stub.pem
 
-[ -f stub.pid ] && kill "$(cat stub.pid)" 2>/dev/null || true
+pkill -f USPSLabelServiceStub.exe && sleep 0.5 || true
 nohup mono bin/out/USPSLabelServiceStub.exe "$PORT" cert/stub.pfx > stub.log 2>&1 &
-echo $! > stub.pid
 
 pgrep -x cupsd > /dev/null || cupsd
 for i in $(seq 50); do lpstat -r > /dev/null 2>&1 && break; sleep 0.2; done
