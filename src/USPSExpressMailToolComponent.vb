@@ -1260,8 +1260,8 @@ Friend Class LabelRequestHandler
                 ' EXTRACT THE POSTAGE FROM THE RESPONSE XML DOCUMENT
                 '-----------------------------------------
                 If Transaction.XMLResponse.SelectNodes("//" & EDElement & "Response/" & "Postage").Count <> 0 Then
-                    ' CDec parses with the current culture.
-                    LabelResponse._postageAmount = CDec(Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "Postage").InnerText)
+                    ' USPS writes the postage with a dot, whatever the culture here.
+                    LabelResponse._postageAmount = Decimal.Parse(Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "Postage").InnerText, Globalization.CultureInfo.InvariantCulture)
                 End If
 
                 '-----------------------------------------

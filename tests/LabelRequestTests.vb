@@ -36,7 +36,11 @@ Public Class LabelRequestTests
         Dim Transaction As USPSShippingTransaction = NewTransaction(USPSExpressMailService.ImageTypes.None)
         Transaction.WeightInOunces = 0
         Transaction.FlatRateFlag = True
+        ' The postage comes back as "13.65" also where the culture writes decimals with a comma.
+        Dim Culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
         Dim Response As USPSLabelResponse = Request(Transaction, "Test")
+        Threading.Thread.CurrentThread.CurrentCulture = Culture
 
         Assert.True(Response.TransactionSuccessful, Response.TransactionErrorMessage)
         Assert.StartsWith("http://testing.shippingapis.com/ShippingAPITest.dll?API=ExpressMailLabel&XML=", Response.RequestXMLDoc)
