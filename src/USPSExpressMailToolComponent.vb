@@ -1029,123 +1029,123 @@ Friend Class LabelRequestHandler
         Return LabelResponse
     End Function
 
-    Private Sub _BuildXMLRequest(ByVal TheShippingTransaction As USPSShippingTransaction, ByVal THeTransaction As TransactionState, ByRef LabelMode As String, ByRef ElementName As String, ByVal TheUSPSLicense As UserLicense)
+    Private Sub _BuildXMLRequest(ByVal TheShippingTransaction As USPSShippingTransaction, ByVal TheTransaction As TransactionState, ByRef LabelMode As String, ByRef ElementName As String, ByVal TheUSPSLicense As UserLicense)
         ' LabelMode arrives as USPSLabelMode.ToString. Only the exact texts "Certify" and
         ' "Production" are matched, and every other value goes to the test URL. Renaming those
         ' enum members changes which endpoint is used.
         If LabelMode = "Certify" Then
-            THeTransaction.SB.Append(CERT_IMAGE_URL)
+            TheTransaction.SB.Append(CERT_IMAGE_URL)
             ' ElementName sets the request root "<ElementName>Request" and, through the ByRef
             ' argument, the "<ElementName>Response" path _BuildResponse searches.
             ElementName = "ExpressMailLabelCertify"
         ElseIf LabelMode = "Production" Then
-            THeTransaction.SB.Append(PROD_IMAGE_URL)
+            TheTransaction.SB.Append(PROD_IMAGE_URL)
             ElementName = "ExpressMailLabel"
         Else
-            THeTransaction.SB.Append(TEST_URL)
+            TheTransaction.SB.Append(TEST_URL)
             ElementName = "ExpressMailLabel"
         End If
 
         'Begin to type XML document
-        THeTransaction.SB.Append("<" & ElementName & "Request" & " USERID=" & """" & _EscapeXml(TheUSPSLicense.USPSUserID) & """" & ">" & ControlChars.CrLf)
+        TheTransaction.SB.Append("<" & ElementName & "Request" & " USERID=" & """" & _EscapeXml(TheUSPSLicense.USPSUserID) & """" & ">" & ControlChars.CrLf)
 
-        THeTransaction.SB.Append("<Option />")
-        THeTransaction.SB.Append("<EMCAAccount />")
-        THeTransaction.SB.Append("<EMCAPassword />")
-        THeTransaction.SB.Append("<ImageParameters />")
+        TheTransaction.SB.Append("<Option />")
+        TheTransaction.SB.Append("<EMCAAccount />")
+        TheTransaction.SB.Append("<EMCAPassword />")
+        TheTransaction.SB.Append("<ImageParameters />")
 
         'Ship From
-        THeTransaction.SB.Append("<FromFirstName>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.FirstName) & "</FromFirstName>")
-        THeTransaction.SB.Append("<FromLastName>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.LastName) & "</FromLastName>")
-        THeTransaction.SB.Append("<FromFirm>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.Company) & "</FromFirm>")
+        TheTransaction.SB.Append("<FromFirstName>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.FirstName) & "</FromFirstName>")
+        TheTransaction.SB.Append("<FromLastName>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.LastName) & "</FromLastName>")
+        TheTransaction.SB.Append("<FromFirm>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.Company) & "</FromFirm>")
         ' SuiteOrApartment is sent as Address1 and StreetAddress as Address2. _BuildResponse
         ' maps them back the same way.
-        THeTransaction.SB.Append("<FromAddress1>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.SuiteOrApartment) & "</FromAddress1>")
-        THeTransaction.SB.Append("<FromAddress2>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.StreetAddress) & "</FromAddress2>")
-        THeTransaction.SB.Append("<FromCity>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.City) & "</FromCity>")
-        THeTransaction.SB.Append("<FromState>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.State) & "</FromState>")
-        THeTransaction.SB.Append("<FromZip5>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.Zip5) & "</FromZip5>")
-        THeTransaction.SB.Append("<FromZip4>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.Zip4) & "</FromZip4>")
-        THeTransaction.SB.Append("<FromPhone>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.PhoneNumber) & "</FromPhone>")
+        TheTransaction.SB.Append("<FromAddress1>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.SuiteOrApartment) & "</FromAddress1>")
+        TheTransaction.SB.Append("<FromAddress2>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.StreetAddress) & "</FromAddress2>")
+        TheTransaction.SB.Append("<FromCity>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.City) & "</FromCity>")
+        TheTransaction.SB.Append("<FromState>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.State) & "</FromState>")
+        TheTransaction.SB.Append("<FromZip5>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.Zip5) & "</FromZip5>")
+        TheTransaction.SB.Append("<FromZip4>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.Zip4) & "</FromZip4>")
+        TheTransaction.SB.Append("<FromPhone>" & _EscapeXml(TheShippingTransaction.ShipFromAddressInformation.PhoneNumber) & "</FromPhone>")
 
         'Ship To
-        THeTransaction.SB.Append("<ToFirstName>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.FirstName) & "</ToFirstName>")
-        THeTransaction.SB.Append("<ToLastName>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.LastName) & "</ToLastName>")
-        THeTransaction.SB.Append("<ToFirm>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.Company) & "</ToFirm>")
-        THeTransaction.SB.Append("<ToAddress1>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.SuiteOrApartment) & "</ToAddress1>")
-        THeTransaction.SB.Append("<ToAddress2>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.StreetAddress) & "</ToAddress2>")
-        THeTransaction.SB.Append("<ToCity>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.City) & "</ToCity>")
-        THeTransaction.SB.Append("<ToState>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.State) & "</ToState>")
-        THeTransaction.SB.Append("<ToZip5>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.Zip5) & "</ToZip5>")
-        THeTransaction.SB.Append("<ToZip4>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.Zip4) & "</ToZip4>")
-        THeTransaction.SB.Append("<ToPhone>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.PhoneNumber) & "</ToPhone>")
+        TheTransaction.SB.Append("<ToFirstName>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.FirstName) & "</ToFirstName>")
+        TheTransaction.SB.Append("<ToLastName>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.LastName) & "</ToLastName>")
+        TheTransaction.SB.Append("<ToFirm>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.Company) & "</ToFirm>")
+        TheTransaction.SB.Append("<ToAddress1>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.SuiteOrApartment) & "</ToAddress1>")
+        TheTransaction.SB.Append("<ToAddress2>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.StreetAddress) & "</ToAddress2>")
+        TheTransaction.SB.Append("<ToCity>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.City) & "</ToCity>")
+        TheTransaction.SB.Append("<ToState>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.State) & "</ToState>")
+        TheTransaction.SB.Append("<ToZip5>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.Zip5) & "</ToZip5>")
+        TheTransaction.SB.Append("<ToZip4>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.Zip4) & "</ToZip4>")
+        TheTransaction.SB.Append("<ToPhone>" & _EscapeXml(TheShippingTransaction.ConsigneeAddressInformation.PhoneNumber) & "</ToPhone>")
 
         'Package Weight
         If TheShippingTransaction.WeightInOunces = Nothing Then
-            THeTransaction.SB.Append("<WeightInOunces />")
+            TheTransaction.SB.Append("<WeightInOunces />")
         Else
-            THeTransaction.SB.Append("<WeightInOunces>" & TheShippingTransaction.WeightInOunces & "</WeightInOunces>")
+            TheTransaction.SB.Append("<WeightInOunces>" & TheShippingTransaction.WeightInOunces & "</WeightInOunces>")
         End If
 
         'Flat Rate Indicator
-        THeTransaction.SB.Append("<FlatRate>" & TheShippingTransaction.FlatRateFlag.ToString.ToUpper & "</FlatRate>")
+        TheTransaction.SB.Append("<FlatRate>" & TheShippingTransaction.FlatRateFlag.ToString.ToUpper & "</FlatRate>")
 
         'STANDARDIZE ADDRESS
-        THeTransaction.SB.Append("<StandardizeAddress>" & TheShippingTransaction.ValidateConsigneeAddressFlag.ToString & "</StandardizeAddress>")
+        TheTransaction.SB.Append("<StandardizeAddress>" & TheShippingTransaction.ValidateConsigneeAddressFlag.ToString & "</StandardizeAddress>")
 
         'WAIVER OF SIGNATURE
-        THeTransaction.SB.Append("<WaiverOfSignature>" & TheShippingTransaction.WaiverOfSignatureFlag.ToString & "</WaiverOfSignature>")
+        TheTransaction.SB.Append("<WaiverOfSignature>" & TheShippingTransaction.WaiverOfSignatureFlag.ToString & "</WaiverOfSignature>")
 
         'NO_HOLIDAY - If TRUE, Express item will be delivered on all days other 
         '   than Sunday and Holidays
-        THeTransaction.SB.Append("<NoHoliday>" & TheShippingTransaction.NoHolidayDeliveryFlag.ToString & "</NoHoliday>")
+        TheTransaction.SB.Append("<NoHoliday>" & TheShippingTransaction.NoHolidayDeliveryFlag.ToString & "</NoHoliday>")
 
         'NO_WEEKEND - If TRUE, Express item will be delivered on ALL days other than
         '   SATURDAY EVEN IF THE SERVICE GUARANTEE IS NEXT DAY
-        THeTransaction.SB.Append("<NoWeekend>" & TheShippingTransaction.NoWeekendDeliveryFlag.ToString & "</NoWeekend>")
+        TheTransaction.SB.Append("<NoWeekend>" & TheShippingTransaction.NoWeekendDeliveryFlag.ToString & "</NoWeekend>")
 
         'SEPARATE_RECEIPT_PAGE
-        THeTransaction.SB.Append("<SeparateReceiptPage>" & TheShippingTransaction.SeperateReceiptPageRequestedFlag.ToString & "</SeparateReceiptPage>")
+        TheTransaction.SB.Append("<SeparateReceiptPage>" & TheShippingTransaction.SeperateReceiptPageRequestedFlag.ToString & "</SeparateReceiptPage>")
 
         'ALTERNATE_SHIP_FROM_ZIP - displayed as the COLLECTION ZIP CODE on the label
-        THeTransaction.SB.Append("<POZipCode>" & _EscapeXml(TheShippingTransaction.AlternateShipFromZipCode) & "</POZipCode>")
+        TheTransaction.SB.Append("<POZipCode>" & _EscapeXml(TheShippingTransaction.AlternateShipFromZipCode) & "</POZipCode>")
 
         'LABEL_IMAGE - format of the label image
-        THeTransaction.SB.Append("<ImageType>" & TheShippingTransaction.LabelImageType.ToString & "</ImageType>")
+        TheTransaction.SB.Append("<ImageType>" & TheShippingTransaction.LabelImageType.ToString & "</ImageType>")
 
         'LABEL_DATE - only sent when a post date has been entered
         If TheShippingTransaction.HasPostDateLabelDateBeenEntered Then
-            THeTransaction.SB.Append("<LabelDate>" & TheShippingTransaction.FormatPostDateLabel & "</LabelDate>")
+            TheTransaction.SB.Append("<LabelDate>" & TheShippingTransaction.FormatPostDateLabel & "</LabelDate>")
         End If
 
-        THeTransaction.SB.Append("<CustomerRefNo>" & _EscapeXml(TheShippingTransaction.CustomerReferenceNumber) & "</CustomerRefNo>")
+        TheTransaction.SB.Append("<CustomerRefNo>" & _EscapeXml(TheShippingTransaction.CustomerReferenceNumber) & "</CustomerRefNo>")
 
 
         'SenderEmailFriendlyName - the name the end-user wants the sender's name to be in the email
         'that is sent to the recipient of the package
         If TheShippingTransaction.SenderEmailFriendlyName <> "" Then
-            THeTransaction.SB.Append("<SenderName>" & _EscapeXml(TheShippingTransaction.SenderEmailFriendlyName) & "</SenderName>")
+            TheTransaction.SB.Append("<SenderName>" & _EscapeXml(TheShippingTransaction.SenderEmailFriendlyName) & "</SenderName>")
         End If
 
         'SenderEmailAddress - the email address the end-user wants USPS to use as the
         'sender email
         If TheShippingTransaction.SenderEmailAddress <> "" Then
-            THeTransaction.SB.Append("<SenderEMail>" & _EscapeXml(TheShippingTransaction.SenderEmailAddress) & "</SenderEMail>")
+            TheTransaction.SB.Append("<SenderEMail>" & _EscapeXml(TheShippingTransaction.SenderEmailAddress) & "</SenderEMail>")
         End If
 
         'ReceipientEmailFriendlyName - the name that USPS uses to address the
         'recipient of the package in the email
         If TheShippingTransaction.ReceipientEmailFriendlyName <> "" Then
-            THeTransaction.SB.Append("<RecipientName>" & _EscapeXml(TheShippingTransaction.ReceipientEmailFriendlyName) & "</RecipientName>")
+            TheTransaction.SB.Append("<RecipientName>" & _EscapeXml(TheShippingTransaction.ReceipientEmailFriendlyName) & "</RecipientName>")
         End If
 
         'RecipientEmailAddress - the email address of the recipient of the package
         If TheShippingTransaction.RecipientEmailAddress <> "" Then
-            THeTransaction.SB.Append("<RecipientEMail>" & _EscapeXml(TheShippingTransaction.RecipientEmailAddress) & "</RecipientEMail>")
+            TheTransaction.SB.Append("<RecipientEMail>" & _EscapeXml(TheShippingTransaction.RecipientEmailAddress) & "</RecipientEMail>")
         End If
 
         'Finished creating the XML Document
-        THeTransaction.SB.Append("</" & ElementName & "Request" & ">")
+        TheTransaction.SB.Append("</" & ElementName & "Request" & ">")
     End Sub
 
     ''' <summary>
