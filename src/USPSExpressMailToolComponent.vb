@@ -965,7 +965,7 @@ Friend Class LabelRequestHandler
         ' before doing work.
         Dim Transaction As New TransactionState
         Dim LabelResponse As USPSLabelResponse
-        Dim EDElementName As String = ""
+        Dim ElementName As String = ""
         ' This runs before any input check, so it happens even when the transaction is
         ' Nothing.
         TheDLLProtectionInstance.LockDLLIfProtectionHasBeenRemoved()
@@ -993,7 +993,7 @@ Friend Class LabelRequestHandler
                 'CREATE THE USPS XML REQUEST AND SAVE INTO OUR 
                 'TRANSACTION OBJECT
                 '-----------------------------------------------------
-                _BuildXMLRequest(TheShippingTransaction, Transaction, LabelMode, EDElementName, TheUSPSLicense)
+                _BuildXMLRequest(TheShippingTransaction, Transaction, LabelMode, ElementName, TheUSPSLicense)
 
                 '-----------------------------------------------------
                 'SEND THE TRANSACTION TO THE USPS
@@ -1008,7 +1008,7 @@ Friend Class LabelRequestHandler
                 '-----------------------------------------------------
                 'Return a successful response object with all searchable properties
                 '-----------------------------------------------------
-                Me._BuildResponse(Transaction, EDElementName, LabelResponse, TheShippingTransaction)
+                Me._BuildResponse(Transaction, ElementName, LabelResponse, TheShippingTransaction)
             End If
         End If
 
@@ -1150,10 +1150,10 @@ Friend Class LabelRequestHandler
 
     ''' <summary>
     ''' Runs only when no error has been flagged so far, so it must come after
-    ''' _ExtractErrorInResponse. EDElement must be the name _BuildXMLRequest chose, because
-    ''' every XPath below is "//" &amp; EDElement &amp; "Response/&lt;child&gt;".
+    ''' _ExtractErrorInResponse. ElementName must be the name _BuildXMLRequest chose, because
+    ''' every XPath below is "//" &amp; ElementName &amp; "Response/&lt;child&gt;".
     ''' </summary>
-    Private Sub _BuildResponse(ByVal Transaction As TransactionState, ByRef EDElement As String, ByRef LabelResponse As USPSLabelResponse, ByVal TheShippingTransaction As USPSShippingTransaction)
+    Private Sub _BuildResponse(ByVal Transaction As TransactionState, ByRef ElementName As String, ByRef LabelResponse As USPSLabelResponse, ByVal TheShippingTransaction As USPSShippingTransaction)
         If Transaction.IsError = False Then
             'Create a new response object
             LabelResponse = New USPSLabelResponse
@@ -1172,109 +1172,109 @@ Friend Class LabelRequestHandler
                 '-----------------------------------------
                 ' EXTRACT THE TRACKING NUMBER FROM THE RESPONSE XML DOCUMENT
                 '-----------------------------------------
-                If Transaction.XMLResponse.SelectNodes("//" & EDElement & "Response/" & "EMConfirmationNumber").Count <> 0 Then
-                    LabelResponse._trackingNumber = Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "EMConfirmationNumber").InnerText.Trim
+                If Transaction.XMLResponse.SelectNodes("//" & ElementName & "Response/" & "EMConfirmationNumber").Count <> 0 Then
+                    LabelResponse._trackingNumber = Transaction.XMLResponse.SelectSingleNode("//" & ElementName & "Response/" & "EMConfirmationNumber").InnerText.Trim
                 End If
 
                 '-----------------------------------------
                 ' EXTRACT DOMESTIC LABEL IMAGE FROM THE RESPONSE XML DOCUMENT
                 '-----------------------------------------
-                If Transaction.XMLResponse.SelectNodes("//" & EDElement & "Response/" & "EMLabel").Count <> 0 Then
+                If Transaction.XMLResponse.SelectNodes("//" & ElementName & "Response/" & "EMLabel").Count <> 0 Then
                     If LabelResponse._labelImageType = USPSExpressMailService.ImageTypes.PDF Then
-                        LabelResponse._pdfLabelImageResponse._PDFImage = Convert.FromBase64String(Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "EMLabel").InnerText)
+                        LabelResponse._pdfLabelImageResponse._PDFImage = Convert.FromBase64String(Transaction.XMLResponse.SelectSingleNode("//" & ElementName & "Response/" & "EMLabel").InnerText)
                     ElseIf LabelResponse._labelImageType = USPSExpressMailService.ImageTypes.GIF Then
                         ' Image.FromStream needs its stream to stay open for as long as the
                         ' Image is used. That is why the MemoryStream is not wrapped in Using
                         ' or disposed here. The same applies to the receipt image below.
-                        LabelResponse._graphicLabelImageResponse._Image = System.Drawing.Image.FromStream(New System.IO.MemoryStream(Convert.FromBase64String(Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "EMLabel").InnerText)))
+                        LabelResponse._graphicLabelImageResponse._Image = System.Drawing.Image.FromStream(New System.IO.MemoryStream(Convert.FromBase64String(Transaction.XMLResponse.SelectSingleNode("//" & ElementName & "Response/" & "EMLabel").InnerText)))
                     End If
                 End If
 
                 '-----------------------------------------
                 ' EXTRACT THE CONSIGNEE LAST NAME FROM THE RESPONSE XML DOCUMENT
                 '-----------------------------------------
-                If Transaction.XMLResponse.SelectNodes("//" & EDElement & "Response/" & "ToLastName").Count <> 0 Then
-                    LabelResponse._consigneeAddress.LastName = Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "ToLastName").InnerText.Trim
+                If Transaction.XMLResponse.SelectNodes("//" & ElementName & "Response/" & "ToLastName").Count <> 0 Then
+                    LabelResponse._consigneeAddress.LastName = Transaction.XMLResponse.SelectSingleNode("//" & ElementName & "Response/" & "ToLastName").InnerText.Trim
                 End If
 
                 '-----------------------------------------
                 ' EXTRACT THE CONSIGNEE FIRST NAME FROM THE RESPONSE XML DOCUMENT
                 '-----------------------------------------
-                If Transaction.XMLResponse.SelectNodes("//" & EDElement & "Response/" & "ToFirstName").Count <> 0 Then
-                    LabelResponse._consigneeAddress.FirstName = Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "ToFirstName").InnerText.Trim
+                If Transaction.XMLResponse.SelectNodes("//" & ElementName & "Response/" & "ToFirstName").Count <> 0 Then
+                    LabelResponse._consigneeAddress.FirstName = Transaction.XMLResponse.SelectSingleNode("//" & ElementName & "Response/" & "ToFirstName").InnerText.Trim
                 End If
 
                 '-----------------------------------------
                 ' EXTRACT THE CONSIGNEE FIRM FROM THE RESPONSE XML DOCUMENT
                 '-----------------------------------------
-                If Transaction.XMLResponse.SelectNodes("//" & EDElement & "Response/" & "ToFirm").Count <> 0 Then
-                    LabelResponse._consigneeAddress.Company = Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "ToFirm").InnerText.Trim
+                If Transaction.XMLResponse.SelectNodes("//" & ElementName & "Response/" & "ToFirm").Count <> 0 Then
+                    LabelResponse._consigneeAddress.Company = Transaction.XMLResponse.SelectSingleNode("//" & ElementName & "Response/" & "ToFirm").InnerText.Trim
                 End If
 
                 '-----------------------------------------
                 ' EXTRACT THE CONSIGNEE ADDRESS 1 FROM THE RESPONSE XML DOCUMENT
                 '-----------------------------------------
-                If Transaction.XMLResponse.SelectNodes("//" & EDElement & "Response/" & "ToAddress1").Count <> 0 Then
-                    LabelResponse._consigneeAddress.SuiteOrApartment = Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "ToAddress1").InnerText.Trim
+                If Transaction.XMLResponse.SelectNodes("//" & ElementName & "Response/" & "ToAddress1").Count <> 0 Then
+                    LabelResponse._consigneeAddress.SuiteOrApartment = Transaction.XMLResponse.SelectSingleNode("//" & ElementName & "Response/" & "ToAddress1").InnerText.Trim
                 End If
 
 
                 '-----------------------------------------
                 ' EXTRACT THE CONSIGNEE ADDRESS 2 FROM THE RESPONSE XML DOCUMENT
                 '-----------------------------------------
-                If Transaction.XMLResponse.SelectNodes("//" & EDElement & "Response/" & "ToAddress2").Count <> 0 Then
-                    LabelResponse._consigneeAddress.StreetAddress = Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "ToAddress2").InnerText.Trim
+                If Transaction.XMLResponse.SelectNodes("//" & ElementName & "Response/" & "ToAddress2").Count <> 0 Then
+                    LabelResponse._consigneeAddress.StreetAddress = Transaction.XMLResponse.SelectSingleNode("//" & ElementName & "Response/" & "ToAddress2").InnerText.Trim
                 End If
 
 
                 '-----------------------------------------
                 ' EXTRACT THE CONSIGNEE CITY FROM THE RESPONSE XML DOCUMENT
                 '-----------------------------------------
-                If Transaction.XMLResponse.SelectNodes("//" & EDElement & "Response/" & "ToCity").Count <> 0 Then
-                    LabelResponse._consigneeAddress.City = Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "ToCity").InnerText.Trim
+                If Transaction.XMLResponse.SelectNodes("//" & ElementName & "Response/" & "ToCity").Count <> 0 Then
+                    LabelResponse._consigneeAddress.City = Transaction.XMLResponse.SelectSingleNode("//" & ElementName & "Response/" & "ToCity").InnerText.Trim
                 End If
 
                 '-----------------------------------------
                 ' EXTRACT THE CONSIGNEE STATE FROM THE RESPONSE XML DOCUMENT
                 '-----------------------------------------
-                If Transaction.XMLResponse.SelectNodes("//" & EDElement & "Response/" & "ToState").Count <> 0 Then
-                    LabelResponse._consigneeAddress.State = Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "ToState").InnerText.Trim
+                If Transaction.XMLResponse.SelectNodes("//" & ElementName & "Response/" & "ToState").Count <> 0 Then
+                    LabelResponse._consigneeAddress.State = Transaction.XMLResponse.SelectSingleNode("//" & ElementName & "Response/" & "ToState").InnerText.Trim
                 End If
 
                 '-----------------------------------------
                 ' EXTRACT THE CONSIGNEE ZIP CODE FIVE FROM THE RESPONSE XML DOCUMENT
                 '-----------------------------------------
-                If Transaction.XMLResponse.SelectNodes("//" & EDElement & "Response/" & "ToZip5").Count <> 0 Then
-                    LabelResponse._consigneeAddress.Zip5 = Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "ToZip5").InnerText.Trim
+                If Transaction.XMLResponse.SelectNodes("//" & ElementName & "Response/" & "ToZip5").Count <> 0 Then
+                    LabelResponse._consigneeAddress.Zip5 = Transaction.XMLResponse.SelectSingleNode("//" & ElementName & "Response/" & "ToZip5").InnerText.Trim
                 End If
 
                 '-----------------------------------------
                 ' EXTRACT THE CONSIGNEE ZIP CODE FOUR FROM THE RESPONSE XML DOCUMENT
                 '-----------------------------------------
-                If Transaction.XMLResponse.SelectNodes("//" & EDElement & "Response/" & "ToZip4").Count <> 0 Then
-                    LabelResponse._consigneeAddress.Zip4 = Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "ToZip4").InnerText.Trim
+                If Transaction.XMLResponse.SelectNodes("//" & ElementName & "Response/" & "ToZip4").Count <> 0 Then
+                    LabelResponse._consigneeAddress.Zip4 = Transaction.XMLResponse.SelectSingleNode("//" & ElementName & "Response/" & "ToZip4").InnerText.Trim
                 End If
 
 
                 '-----------------------------------------
                 ' EXTRACT THE POSTAGE FROM THE RESPONSE XML DOCUMENT
                 '-----------------------------------------
-                If Transaction.XMLResponse.SelectNodes("//" & EDElement & "Response/" & "Postage").Count <> 0 Then
+                If Transaction.XMLResponse.SelectNodes("//" & ElementName & "Response/" & "Postage").Count <> 0 Then
                     ' USPS writes the postage with a dot, whatever the culture here.
-                    LabelResponse._postageAmount = Decimal.Parse(Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "Postage").InnerText, Globalization.CultureInfo.InvariantCulture)
+                    LabelResponse._postageAmount = Decimal.Parse(Transaction.XMLResponse.SelectSingleNode("//" & ElementName & "Response/" & "Postage").InnerText, Globalization.CultureInfo.InvariantCulture)
                 End If
 
                 '-----------------------------------------
                 ' EXTRACT THE CUSTOMER RECEIPT IMAGE FROM THE RESPONSE XML DOCUMENT
                 ' THE CUSTOMER RECEIPT IS AN OPTION
                 '-----------------------------------------
-                If Transaction.XMLResponse.SelectNodes("//" & EDElement & "Response/" & "EMReceipt").Count <> 0 Then
+                If Transaction.XMLResponse.SelectNodes("//" & ElementName & "Response/" & "EMReceipt").Count <> 0 Then
                     If LabelResponse._labelImageType = USPSExpressMailService.ImageTypes.PDF Then
                         LabelResponse._pdfLabelImageResponse._ReceiptImageReturned = True
-                        LabelResponse._pdfLabelImageResponse._ReceiptPDFImage = Convert.FromBase64String(Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "EMReceipt").InnerText)
+                        LabelResponse._pdfLabelImageResponse._ReceiptPDFImage = Convert.FromBase64String(Transaction.XMLResponse.SelectSingleNode("//" & ElementName & "Response/" & "EMReceipt").InnerText)
                     ElseIf LabelResponse._labelImageType = USPSExpressMailService.ImageTypes.GIF Then
                         LabelResponse._graphicLabelImageResponse._ReceiptImageReturned = True
-                        LabelResponse._graphicLabelImageResponse._Receipt = System.Drawing.Image.FromStream(New System.IO.MemoryStream(Convert.FromBase64String(Transaction.XMLResponse.SelectSingleNode("//" & EDElement & "Response/" & "EMReceipt").InnerText)))
+                        LabelResponse._graphicLabelImageResponse._Receipt = System.Drawing.Image.FromStream(New System.IO.MemoryStream(Convert.FromBase64String(Transaction.XMLResponse.SelectSingleNode("//" & ElementName & "Response/" & "EMReceipt").InnerText)))
                     End If
                 End If
 
