@@ -30,28 +30,28 @@ Friend Class AddressFormatter
     End Sub
 
     '***ZIP rules, tested on the value as given (no trimming)
-    Friend Shared Function TestZip9(ByVal f As String) As Boolean
-        Return f Like "#####-####"
+    Friend Shared Function TestZip9(ByVal ZipCode As String) As Boolean
+        Return ZipCode Like "#####-####"
     End Function
 
-    Friend Shared Function TestZip5and4(ByVal f As String) As Boolean
-        Return f Like "#########"
+    Friend Shared Function TestZip5and4(ByVal ZipCode As String) As Boolean
+        Return ZipCode Like "#########"
     End Function
 
-    Friend Shared Function TestZip5(ByVal f As String) As Boolean
-        Return f Like "#####"
+    Friend Shared Function TestZip5(ByVal ZipCode As String) As Boolean
+        Return ZipCode Like "#####"
     End Function
 
-    Friend Shared Function TestZip4(ByVal f As String) As Boolean
-        Return f Like "####"
+    Friend Shared Function TestZip4(ByVal ZipCode As String) As Boolean
+        Return ZipCode Like "####"
     End Function
 
-    Friend Shared Function GetCharZip5(ByVal f As String) As String
-        Return f.Substring(0, 5)
+    Friend Shared Function GetCharZip5(ByVal ZipCode As String) As String
+        Return ZipCode.Substring(0, 5)
     End Function
 
-    Friend Shared Function GetCharZip4(ByVal f As String) As String
-        Return f.Substring(0, 4)
+    Friend Shared Function GetCharZip4(ByVal ZipCode As String) As String
+        Return ZipCode.Substring(0, 4)
     End Function
 
     ''' <summary>
