@@ -117,7 +117,7 @@ Public Class _AddressBase
     '  4 digit zip code values to variables @z5 and @z4 (bool value @z5Ext
     '  denotes whether zip code property is 5 or 4 code
     Private Sub _FormatZipCode(ByRef f As String, ByRef z5 As String, ByRef z4 As String, ByVal z5Ext As Boolean)
-        ' A nine-character ZIP with a separator at index 5 fills both parts, whichever property
+        ' A nine-digit ZIP with a separator at index 5 fills both parts, whichever property
         ' was set; "12345-6789" gives "6789" as the four-digit part.
         If USPSExpressMailTool.AddressFormatter.TestZip9(f) Then
             z5 = USPSExpressMailTool.AddressFormatter.GetCharZip5(f)
