@@ -85,24 +85,24 @@ Module USPSLabelServiceStub
             Return _Error("API Authorization failure. " & Doc.DocumentElement.Name & " is not a valid request for API " & Api & ".")
         End If
         If Doc.DocumentElement.GetAttribute("USERID") = "" Then Return _Error("Missing value for USERID.")
-        Dim F As Func(Of String, String) = Function(Name) If(Doc.DocumentElement(Name)?.InnerText, "").Trim
+        Dim Read As Func(Of String, String) = Function(Name) If(Doc.DocumentElement(Name)?.InnerText, "").Trim
 
         For Each Side As String In {"From", "To"}
-            If F(Side & "FirstName") & F(Side & "LastName") & F(Side & "Firm") = "" Then Return _Error("Missing value for " & Side & " name or firm.")
+            If Read(Side & "FirstName") & Read(Side & "LastName") & Read(Side & "Firm") = "" Then Return _Error("Missing value for " & Side & " name or firm.")
             For Each Field As String In {"Address2", "City", "State"}
-                If F(Side & Field) = "" Then Return _Error("Missing value for " & Side & Field & ".")
+                If Read(Side & Field) = "" Then Return _Error("Missing value for " & Side & Field & ".")
             Next
-            If Not F(Side & "Zip5") Like "#####" Then Return _Error("Invalid value for " & Side & "Zip5.")
+            If Not Read(Side & "Zip5") Like "#####" Then Return _Error("Invalid value for " & Side & "Zip5.")
         Next
 
-        Dim FlatRate As Boolean = F("FlatRate").ToUpper = "TRUE"
+        Dim FlatRate As Boolean = Read("FlatRate").ToUpper = "TRUE"
         Dim Ounces As Integer = 0
-        If Not FlatRate AndAlso Not (Integer.TryParse(F("WeightInOunces"), Ounces) AndAlso Ounces > 0) Then
+        If Not FlatRate AndAlso Not (Integer.TryParse(Read("WeightInOunces"), Ounces) AndAlso Ounces > 0) Then
             Return _Error("Missing value for WeightInOunces.")
         End If
-        Dim ImageType As String = F("ImageType").ToUpper
+        Dim ImageType As String = Read("ImageType").ToUpper
         If Array.IndexOf({"GIF", "PDF", "NONE"}, ImageType) < 0 Then Return _Error("Invalid value for ImageType.")
-        If Not IsNothing(Doc.DocumentElement("LabelDate")) AndAlso Not Date.TryParseExact(F("LabelDate"), "dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, Nothing) Then
+        If Not IsNothing(Doc.DocumentElement("LabelDate")) AndAlso Not Date.TryParseExact(Read("LabelDate"), "dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, Nothing) Then
             Return _Error("Invalid value for LabelDate.")
         End If
 
@@ -115,23 +115,23 @@ Module USPSLabelServiceStub
         Add("EMConfirmationNumber", Number)
         Add("Postage", Postage.ToString("0.00", Globalization.CultureInfo.InvariantCulture))
         For Each Field As String In {"FirstName", "LastName", "Firm", "Address1", "Address2", "City", "State", "Zip5", "Zip4"}
-            Add("To" & Field, If(F("StandardizeAddress").ToUpper = "TRUE", F("To" & Field).ToUpper, F("To" & Field)))
+            Add("To" & Field, If(Read("StandardizeAddress").ToUpper = "TRUE", Read("To" & Field).ToUpper, Read("To" & Field)))
         Next
 
         Dim Lines As New List(Of String) From {
-            "FROM: " & (F("FromFirstName") & " " & F("FromLastName") & " " & F("FromFirm")).Trim,
-            F("FromAddress1") & " " & F("FromAddress2"),
-            F("FromCity") & " " & F("FromState") & " " & F("FromZip5"),
-            "TO: " & (F("ToFirstName") & " " & F("ToLastName") & " " & F("ToFirm")).Trim,
-            F("ToAddress1") & " " & F("ToAddress2"),
-            F("ToCity") & " " & F("ToState") & " " & F("ToZip5") & " " & F("ToZip4"),
+            "FROM: " & (Read("FromFirstName") & " " & Read("FromLastName") & " " & Read("FromFirm")).Trim,
+            Read("FromAddress1") & " " & Read("FromAddress2"),
+            Read("FromCity") & " " & Read("FromState") & " " & Read("FromZip5"),
+            "TO: " & (Read("ToFirstName") & " " & Read("ToLastName") & " " & Read("ToFirm")).Trim,
+            Read("ToAddress1") & " " & Read("ToAddress2"),
+            Read("ToCity") & " " & Read("ToState") & " " & Read("ToZip5") & " " & Read("ToZip4"),
             "WEIGHT: " & If(FlatRate, "FLAT RATE", (Ounces \ 16) & " LB " & (Ounces Mod 16) & " OZ"),
             "POSTAGE: $" & Postage.ToString("0.00", Globalization.CultureInfo.InvariantCulture),
             "EXPRESS MAIL " & Number,
-            "COLLECTION ZIP: " & If(F("POZipCode") = "", F("FromZip5"), F("POZipCode"))}
+            "COLLECTION ZIP: " & If(Read("POZipCode") = "", Read("FromZip5"), Read("POZipCode"))}
         If ImageType <> "NONE" Then
             Add("EMLabel", _Image(ImageType, "USPS EXPRESS MAIL LABEL", Lines))
-            If F("SeparateReceiptPage").ToUpper = "TRUE" Then Add("EMReceipt", _Image(ImageType, "CUSTOMER RECEIPT", Lines))
+            If Read("SeparateReceiptPage").ToUpper = "TRUE" Then Add("EMReceipt", _Image(ImageType, "CUSTOMER RECEIPT", Lines))
         End If
         Return Reply.Append("</" & Api & "Response>").ToString
     End Function
